@@ -22,7 +22,7 @@ Public Class elrovex2010_batch
             'すでに起動していると、Mutex.WaitOneメソッドはfalseを返す
             If mutex.WaitOne(0, False) = True Then
                 'インストーラを起動する
-                main.RegistMain()
+                branevex.main.RegistMain()
             Else
                 'インストーラは二段起動できない
                 Dim aMsg As String = "既にインストーラが実行されています。２重には実行できません。"
