@@ -87,13 +87,15 @@ Public Class alert
         ' Entry 0 of the list goes to the label, and entry 1, if present, goes to the copyable
         ' text box.
         Dim aMsg As ArrayList = Me.InserData()
-        Me.labemsg.Text = aMsg(0)
-        If aMsg.Count > 1 Then
-            Me.TextBox1.Text = aMsg(1)
-            Me.TextBox1.Visible = True
-            Me.btnCopy.Visible = True
-        End If
-        Me.btnClose.Enabled = True
+        Me.Invoke(New MethodInvoker(Sub()
+            Me.labemsg.Text = aMsg(0)
+            If aMsg.Count > 1 Then
+                Me.TextBox1.Text = aMsg(1)
+                Me.TextBox1.Visible = True
+                Me.btnCopy.Visible = True
+            End If
+            Me.btnClose.Enabled = True
+        End Sub))
 
 
         elrovexThread.Abort()
@@ -136,6 +138,7 @@ Public Class alert
                 If reader.Item(0) > 0 Then
                     aLogList.Add("本パッチは、既にインストール済みです。" & vbCrLf & "このためインストールは行われませんでした。")
                 Else
+                    reader.Close()
                     Me.Invoke(Me.LblProcessTextDelegate, New Object() {"環境が確認できました。インストールを実行中です・・・"})
                     System.Threading.Thread.Sleep(3000)
 
@@ -154,6 +157,7 @@ Public Class alert
                         ' The starting values 1 and 10 are always replaced by the query result.
                         max_cd = reader0.Item(0) + 1
                         max_no = reader0.Item(1) + 10
+                        reader0.Close()
 
 
                         Dim strbuilder1 As New StringBuilder
@@ -202,7 +206,7 @@ Public Class alert
         Dim stbDbname As String = "elrovex"
         Dim stbUid As String = "postgres"
         Dim stbPwd As String = "YOUR_DB_PASSWORD"
-        Dim stbOption As String = "UNICODE"
+        Dim stbOption As String = "UTF8"
         Dim stbPool As String = "true"
 
         Dim iptConLifetime As String = "0"
@@ -224,11 +228,11 @@ Public Class alert
         sContext.Append(stbOption)
         sContext.Append(";Pooling=")
         sContext.Append(stbPool)
-        sContext.Append(";Connection Lifeitem=")
+        sContext.Append(";Connection Lifetime=")
         sContext.Append(iptConLifetime)
-        sContext.Append(";Max Pool Size=")
+        sContext.Append(";Maximum Pool Size=")
         sContext.Append(iptMaxPool)
-        sContext.Append(";Min Pool Size=")
+        sContext.Append(";Minimum Pool Size=")
         sContext.Append(iptMinPool)
         sContext.Append(";")
 
