@@ -79,10 +79,12 @@ Public Class alert
 
         ' Closing stays disabled while the install runs and is enabled again only after InserData
         ' returns.
-        Me.btnClose.Enabled = False
-        '各エリアを非表示に
-        Me.TextBox1.Visible = False
-        Me.btnCopy.Visible = False
+        Me.Invoke(New MethodInvoker(Sub()
+            Me.btnClose.Enabled = False
+            '各エリアを非表示に
+            Me.TextBox1.Visible = False
+            Me.btnCopy.Visible = False
+        End Sub))
 
         ' Entry 0 of the list goes to the label, and entry 1, if present, goes to the copyable
         ' text box.
@@ -154,9 +156,9 @@ Public Class alert
                         Dim max_cd As Integer = 1
                         Dim max_no As Integer = 10
 
-                        ' The starting values 1 and 10 are always replaced by the query result.
-                        max_cd = reader0.Item(0) + 1
-                        max_no = reader0.Item(1) + 10
+                        ' The starting values 1 and 10 stay when group '37' has no rows yet.
+                        If Not IsDBNull(reader0.Item(0)) Then max_cd = reader0.Item(0) + 1
+                        If Not IsDBNull(reader0.Item(1)) Then max_no = reader0.Item(1) + 10
                         reader0.Close()
 
 
@@ -191,7 +193,9 @@ Public Class alert
             aLogList.Add(ex.Message)
             Call OutputLog.OutputLogNoFile(ex.Message)
         Finally
-            aConn.Close()
+            If Not aConn Is Nothing Then
+                aConn.Close()
+            End If
         End Try
 
         Return aLogList
@@ -242,6 +246,7 @@ Public Class alert
 
         Catch ex As Exception
             Call OutputLog.OutputLogNoFile(ex.Message)
+            Throw
         Finally
 
         End Try
