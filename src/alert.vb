@@ -59,7 +59,7 @@ Public Class alert
             Me.Invoke(Me.LblProcessTextDelegate, New Object() {"処理を開始しました・・・"})
             System.Threading.Thread.Sleep(2000)
         Catch ex As Exception
-            ' The list has the same shape InserData returns: the label text first, then the error
+            ' The list has the same shape InsertData returns: the label text first, then the error
             ' detail.
             Dim aMessages As New ArrayList
             aMessages.Add("エラーが発生しました。" & vbCrLf & "お手数をおかけいたしますが、ヘルプデスク" & vbCrLf & "https://www.helpdesk.example" & vbCrLf & "にお問合せください。" & vbCrLf & "お問合せの際は、以下のテキスト（コピー可能）を付記してください。")
@@ -77,7 +77,7 @@ Public Class alert
     End Sub
     Private Sub RunProgress()
 
-        ' Closing stays disabled while the install runs and is enabled again only after InserData
+        ' Closing stays disabled while the install runs and is enabled again only after InsertData
         ' returns.
         Me.Invoke(New MethodInvoker(Sub()
             Me.btnClose.Enabled = False
@@ -88,7 +88,7 @@ Public Class alert
 
         ' Entry 0 of the list goes to the label, and entry 1, if present, goes to the copyable
         ' text box.
-        Dim aMsg As ArrayList = Me.InserData()
+        Dim aMsg As ArrayList = Me.InsertData()
         Me.Invoke(New MethodInvoker(Sub()
             Me.labemsg.Text = aMsg(0)
             If aMsg.Count > 1 Then
@@ -109,7 +109,7 @@ Public Class alert
     ''' inserted with code max+1 and sort_no max+10, for example max code 12 and max sort 120 give
     ''' code "13" and sort_no 130.
     ''' </summary>
-    Private Function InserData() As ArrayList
+    Private Function InsertData() As ArrayList
         Dim aLogList As New ArrayList
 
         Dim aConn As NpgsqlConnection
