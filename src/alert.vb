@@ -169,7 +169,7 @@ Public Class alert
                         aComm.CommandText = strbuilder1.ToString()
                         ' The code is bound as a string, while sort_no is bound as an integer.
                         aComm.Parameters.Add(New NpgsqlParameter("max_cd", CStr(max_cd)))
-                        aComm.Parameters.Add(New NpgsqlParameter("max_no", CObj(max_no)))
+                        aComm.Parameters.Add(New NpgsqlParameter("max_no", max_no))
 
                         aComm.ExecuteNonQuery()
 
@@ -204,7 +204,6 @@ Public Class alert
     Private Function GetNpgsqlConn() As NpgsqlConnection
         Dim aConn As NpgsqlConnection
 
-        Dim ComFunc As New alert
         Dim stbServer As String = "127.0.0.1"
         Dim stbPort As String = "5432"
         Dim stbDbname As String = "elrovex"
