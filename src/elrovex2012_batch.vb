@@ -45,7 +45,7 @@ Module main
     '''メインルーチン
     ''' </summary>
     Public Function RegistMain() As Integer
-        Dim clsComFunc As New alert
+        Dim frmAlert As New alert
         Dim iRet As System.Windows.Forms.DialogResult
 
         Dim aMsg As String
@@ -59,8 +59,8 @@ Module main
         iRet = MessageBox.Show(aMsg, "ELROVEX PIMS 2014年対応パッチ　インストール確認", MessageBoxButtons.OKCancel, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
         ' Any answer other than OK skips the install, and the function still returns 0.
         If iRet = Windows.Forms.DialogResult.OK Then
-            clsComFunc.labemsg.Text = "コンピュータの状態を確認しています。・・・"
-            clsComFunc.ShowDialog()
+            frmAlert.labemsg.Text = "コンピュータの状態を確認しています。・・・"
+            frmAlert.ShowDialog()
         End If
 
         Return (0)
